@@ -1,4 +1,4 @@
-<%@ Page Language="VB" AutoEventWireup="false" CodeFile="add.aspx.vb" Inherits="admin_privilegedaccounts_add" ViewStateEncryptionMode="Always" ValidateRequest="false" %>
+<%@ Page Language="VB" AutoEventWireup="false" CodeBehind="add.aspx.vb" Inherits="admin_privilegedaccounts_add" ViewStateEncryptionMode="Always" ValidateRequest="false" %>
 
 <!DOCTYPE html>
 

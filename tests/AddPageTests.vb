@@ -116,9 +116,8 @@ Public Class AddPageTests
 
     <Fact>
     Public Sub PageLoadsInChromiumWithNoMissingFileOrScriptError()
-        Dim info As New Diagnostics.ProcessStartInfo("chromium", "--headless --no-sandbox --disable-gpu --disable-quic --no-first-run --disable-background-networking " &
-            "--disable-component-update --disable-sync --enable-logging=stderr --v=0 --user-data-dir=" & IO.Directory.CreateTempSubdirectory().FullName &
-            " --dump-dom " & Browser.Site & "/logon.aspx?UserID=tester&ReturnUrl=/add.aspx") With {.RedirectStandardOutput = True, .RedirectStandardError = True}
+        Dim info As New Diagnostics.ProcessStartInfo("chromium", Browser.ChromiumFlags & IO.Directory.CreateTempSubdirectory().FullName &
+            " --enable-logging=stderr --v=0 --dump-dom " & Browser.Site & "/logon.aspx?UserID=tester&ReturnUrl=/add.aspx") With {.RedirectStandardOutput = True, .RedirectStandardError = True}
         Using chromium As Diagnostics.Process = Diagnostics.Process.Start(info)
             Dim errors As Threading.Tasks.Task(Of String) = chromium.StandardError.ReadToEndAsync()
             Assert.Contains("Add Privileged Account Details", chromium.StandardOutput.ReadToEnd())
@@ -130,6 +129,16 @@ Public Class AddPageTests
             Dim response = New Http.HttpClient().GetAsync(New Uri(New Uri(browser.Url), WebUtility.HtmlDecode(link.Groups(1).Value))).Result
             Assert.True(response.IsSuccessStatusCode, link.Value)
         Next
+    End Sub
+
+    <Fact>
+    Public Sub SaveWithEmptyDescriptionOrUnmatchedPasswordShowsTheSummaryAndPostsNothing()
+        Dim alerts As String = Browser.InChromium("/logon.aspx?UserID=tester&ReturnUrl=/add.aspx", "SaveButton",
+            "window.alerts = ''; window.alert = function (m) { window.alerts += m; }; document.getElementById('UserName').value = 'tests\\linked';" &
+            "document.getElementById('Password').value = 'a'; document.getElementById('ConfirmPassword').value = 'b'; document.getElementById('SaveButton').click();", "window.alerts")
+        Assert.Contains("Description is a required field", alerts)
+        Assert.Contains("The Password and Confirm Password fields must match.", alerts)
+        Assert.DoesNotContain("UserName is a required field", alerts)
     End Sub
 
     <Theory>

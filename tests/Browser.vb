@@ -62,6 +62,50 @@ Public Class Browser
         Return Regex.Matches(list, "<option [^>]*value=""([^""]*)""[^>]*>\s*(.*?)\s*</option>", RegexOptions.Singleline).Select(Function(m) m.Groups(1).Value & "=" & WebUtility.HtmlDecode(m.Groups(2).Value)).ToList()
     End Function
 
+    Public Const ChromiumFlags As String = "--headless --no-sandbox --disable-gpu --disable-quic --no-first-run --disable-background-networking " &
+        "--disable-component-update --disable-sync --user-data-dir="
+
+    ''' <summary>
+    ''' Opens the path in headless Chromium and, once the loaded page holds the element, runs the script in it;
+    ''' a second later returns what the expression gives there, as JSON.
+    ''' </summary>
+    Public Shared Function InChromium(ByVal path As String, ByVal element As String, ByVal script As String, ByVal expression As String) As String
+        Using chromium As Diagnostics.Process = Diagnostics.Process.Start("chromium", ChromiumFlags & IO.Directory.CreateTempSubdirectory().FullName &
+                " --remote-debugging-port=9222 " & Site & path), socket As New WebSockets.ClientWebSocket
+            Try
+                Dim target As String = ""
+                For i As Integer = 1 To 30
+                    Threading.Thread.Sleep(1000)
+                    Dim pages = Text.Json.JsonDocument.Parse(New Http.HttpClient().GetStringAsync("http://127.0.0.1:9222/json/list").ContinueWith(Function(t) If(t.IsFaulted, "[]", t.Result)).Result)
+                    target = pages.RootElement.EnumerateArray().Where(Function(p) p.GetProperty("type").GetString() = "page").Select(Function(p) p.GetProperty("webSocketDebuggerUrl").GetString()).FirstOrDefault()
+                    If target <> "" Then Exit For
+                Next
+                socket.ConnectAsync(New Uri(target), Nothing).Wait()
+                Dim id As Integer = 0
+                Dim evaluate = Function(code As String) As String
+                                   id += 1
+                                   Dim request = Text.Json.JsonSerializer.SerializeToUtf8Bytes(New With {.id = id, .method = "Runtime.evaluate", .params = New With {.expression = code, .returnByValue = True}})
+                                   socket.SendAsync(request, WebSockets.WebSocketMessageType.Text, True, Nothing).Wait()
+                                   Dim buffer(65535) As Byte
+                                   Do
+                                       Dim received = socket.ReceiveAsync(New ArraySegment(Of Byte)(buffer), Nothing).Result
+                                       Dim reply = Text.Json.JsonDocument.Parse(New ReadOnlyMemory(Of Byte)(buffer, 0, received.Count)).RootElement
+                                       If reply.GetProperty("id").GetInt32() = id Then Return reply.GetProperty("result").GetProperty("result").ToString()
+                                   Loop
+                               End Function
+                For i As Integer = 1 To 30
+                    If evaluate("document.readyState == 'complete' && !!document.getElementById('" & element & "')").Contains("true") Then Exit For
+                    Threading.Thread.Sleep(1000)
+                Next
+                evaluate(script)
+                Threading.Thread.Sleep(1000)
+                Return evaluate(expression)
+            Finally
+                chromium.Kill(True)
+            End Try
+        End Using
+    End Function
+
     ''' <summary>Runs SQL with its values as parameters @p0, @p1... on the site's database, and returns the rows.</summary>
     Public Shared Function Sql(ByVal statement As String, ByVal ParamArray values As Object()) As List(Of Object())
         Using conn As New Microsoft.Data.Sqlite.SqliteConnection("Data Source=" & Environment.GetEnvironmentVariable("SITE_DATABASE"))

@@ -39,22 +39,18 @@ Module LdapServer
                     Dim id As KeyValuePair(Of Byte, Byte()) = ReadElement(message, pos)
                     Dim op As KeyValuePair(Of Byte, Byte()) = ReadElement(message, pos)
                     Dim messageID As Byte() = Element(id.Key, id.Value)
-                    Dim fields As List(Of Byte()) = ReadAll(op.Value)
+                    Dim fields As List(Of KeyValuePair(Of Byte, Byte())) = ReadAll(op.Value)
                     Select Case op.Key
                         Case &H60 ' BindRequest: version, name, [0] simple password
-                            Dim name As String = Text(fields(1)), password As String = Text(fields(2))
+                            Dim name As String = Text(fields(1).Value), password As String = Text(fields(2).Value)
                             Dim bound As Boolean = accounts.Any(Function(a) a.Password = password AndAlso
                                 (String.Equals(name, a.NetBIOSName & "\" & a.SAMAccountName, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(name, a.UserPrincipalName, StringComparison.OrdinalIgnoreCase)))
                             Send(stream, messageID, Result(&H61, If(bound, 0, 49)))
                         Case &H63 ' SearchRequest: base, scope, deref, sizeLimit, timeLimit, typesOnly, filter, attributes
-                            Dim filterPos As Integer = 0
-                            For i As Integer = 0 To 5
-                                ReadElement(op.Value, filterPos)
-                            Next
-                            Dim filter As KeyValuePair(Of Byte, Byte()) = ReadElement(op.Value, filterPos)
+                            Dim filter As KeyValuePair(Of Byte, Byte()) = fields(6)
                             If filter.Key = &HA3 Then ' equalityMatch: attribute, value
-                                Dim assertion As List(Of Byte()) = ReadAll(filter.Value)
-                                Dim attribute As String = Text(assertion(0)), value As String = Text(assertion(1))
+                                Dim assertion As List(Of KeyValuePair(Of Byte, Byte())) = ReadAll(filter.Value)
+                                Dim attribute As String = Text(assertion(0).Value), value As String = Text(assertion(1).Value)
                                 For Each a As Account In accounts.Where(Function(acc) _
                                     (attribute.Equals("sAMAccountName", StringComparison.OrdinalIgnoreCase) AndAlso value.Equals(acc.SAMAccountName, StringComparison.OrdinalIgnoreCase)) OrElse
                                     (attribute.Equals("userPrincipalName", StringComparison.OrdinalIgnoreCase) AndAlso value.Equals(acc.UserPrincipalName, StringComparison.OrdinalIgnoreCase)))
@@ -108,12 +104,12 @@ Module LdapServer
         End Using
     End Function
 
-    ''' <summary>The contents of all the elements in data, in order.</summary>
-    Private Function ReadAll(ByVal data As Byte()) As List(Of Byte())
-        Dim list As New List(Of Byte())
+    ''' <summary>All the elements in data, in order: each one's tag and content.</summary>
+    Private Function ReadAll(ByVal data As Byte()) As List(Of KeyValuePair(Of Byte, Byte()))
+        Dim list As New List(Of KeyValuePair(Of Byte, Byte()))
         Dim pos As Integer = 0
         While pos < data.Length
-            list.Add(ReadElement(data, pos).Value)
+            list.Add(ReadElement(data, pos))
         End While
         Return list
     End Function

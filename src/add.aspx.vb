@@ -129,9 +129,9 @@ Public Class admin_privilegedaccounts_add
         Catch ex As Exception
             ' On failure the error is kept in session and logged. The list keeps the prompt and
             ' any rows inserted before the failure.
-            HttpContext.Current.Session("ErrorCode") = ex.Message.ToString
-            HttpContext.Current.Session("stacktrace") = ex.StackTrace.ToString
-            Passwordstate.Common.AddDebugInfoData("General Error", "Error Code = " & ex.Message.ToString & ", StackTrace = " & ex.StackTrace.ToString, "Error")
+            HttpContext.Current.Session("ErrorCode") = ex.Message
+            HttpContext.Current.Session("stacktrace") = ex.StackTrace
+            Passwordstate.Common.AddDebugInfoData("General Error", "Error Code = " & ex.Message & ", StackTrace = " & ex.StackTrace, "Error")
         Finally
             dt.Dispose()
         End Try
@@ -160,11 +160,11 @@ Public Class admin_privilegedaccounts_add
                 CheckPasswordButton.ImageUrl = "~/images/checkpassword_ok.png"
                 ' The script text is a fixed literal, so no form input is inserted into it.
                 Dim strMessage As String = "ShowVerifyStatus('UserName and Password matches');"
-                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "ShowMessage", strMessage.ToString(), True)
+                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "ShowMessage", strMessage, True)
             Else
                 CheckPasswordButton.ImageUrl = "~/images/checkpassword_error.png"
                 Dim strMessage As String = "ShowVerifyStatus('Domain or Account not found, or UserName/Password do not match.');"
-                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "ShowMessage", strMessage.ToString(), True)
+                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "ShowMessage", strMessage, True)
             End If
 
         Else
@@ -192,11 +192,11 @@ Public Class admin_privilegedaccounts_add
             If ValidUser Then
                 CheckPasswordButton.ImageUrl = "~/images/checkpassword_ok.png"
                 Dim strMessage As String = "ShowVerifyStatus('UserName and Password matches');"
-                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "ShowMessage", strMessage.ToString(), True)
+                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "ShowMessage", strMessage, True)
             Else
                 CheckPasswordButton.ImageUrl = "~/images/checkpassword_error.png"
                 Dim strMessage As String = "ShowVerifyStatus('Domain or Account not found, or UserName/Password do not match.');"
-                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "ShowMessage", strMessage.ToString(), True)
+                ScriptManager.RegisterStartupScript(Me, Me.GetType(), "ShowMessage", strMessage, True)
             End If
 
         End If

@@ -240,9 +240,6 @@ Public Class admin_privilegedaccounts_add
         Dim FQDN As String = ""
         Dim ADDomainLDAP As String = ""
         Dim ADAccountCount As Boolean = False
-    
-        Dim boolResult As Boolean
-        boolResult = False
 
         Try
 
@@ -284,17 +281,13 @@ Public Class admin_privilegedaccounts_add
             ADAccountCount = False
         End Try
 
-        boolResult = ADAccountCount
-        Return boolResult
+        Return ADAccountCount
 
     End Function
 
     Function AuthenticateAccountFQDN(ByVal FQDN As String) As Boolean
 
         Dim ADAccountCount As Boolean = False
-
-        Dim boolResult As Boolean
-        boolResult = False
 
         Try
 
@@ -319,8 +312,7 @@ Public Class admin_privilegedaccounts_add
             ADAccountCount = False
         End Try
 
-        boolResult = ADAccountCount
-        Return boolResult
+        Return ADAccountCount
 
     End Function
 

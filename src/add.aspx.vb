@@ -239,7 +239,7 @@ Public Class admin_privilegedaccounts_add
 
         Dim FQDN As String = ""
         Dim ADDomainLDAP As String = ""
-        Dim ADAccountCount As Boolean = False
+        Dim ADAccountFound As Boolean = False
 
         Try
 
@@ -268,9 +268,9 @@ Public Class admin_privilegedaccounts_add
                 AccountSearch.PropertiesToLoad.Add("cn")
                 Dim AccountResult As SearchResult = AccountSearch.FindOne
                 If (AccountResult Is Nothing) Then
-                    ADAccountCount = False
+                    ADAccountFound = False
                 Else
-                    ADAccountCount = True
+                    ADAccountFound = True
                 End If
                 AccountResult = Nothing
                 AccountSearch.Dispose()
@@ -278,16 +278,16 @@ Public Class admin_privilegedaccounts_add
             End Using
 
         Catch ex As Exception
-            ADAccountCount = False
+            ADAccountFound = False
         End Try
 
-        Return ADAccountCount
+        Return ADAccountFound
 
     End Function
 
     Function AuthenticateAccountFQDN(ByVal FQDN As String) As Boolean
 
-        Dim ADAccountCount As Boolean = False
+        Dim ADAccountFound As Boolean = False
 
         Try
 
@@ -299,9 +299,9 @@ Public Class admin_privilegedaccounts_add
                 AccountSearch.PropertiesToLoad.Add("cn")
                 Dim AccountResult As SearchResult = AccountSearch.FindOne
                 If (AccountResult Is Nothing) Then
-                    ADAccountCount = False
+                    ADAccountFound = False
                 Else
-                    ADAccountCount = True
+                    ADAccountFound = True
                 End If
                 AccountResult = Nothing
                 AccountSearch.Dispose()
@@ -309,10 +309,10 @@ Public Class admin_privilegedaccounts_add
             End Using
 
         Catch ex As Exception
-            ADAccountCount = False
+            ADAccountFound = False
         End Try
 
-        Return ADAccountCount
+        Return ADAccountFound
 
     End Function
 

@@ -264,10 +264,10 @@ Public Class admin_privilegedaccounts_add
             ' the bind worked and the search found the account.
             Using objEntry As New System.DirectoryServices.DirectoryEntry("LDAP://" & FQDN, lcUserName, Password.Text, AuthenticationTypes.Secure)
                 Dim AccountSearch As New DirectorySearcher(objEntry)
-                AccountSearch.Filter = ("(SAMAccountName=" & (EscapeLdapFilterValue(AccountUserName) & ")"))
+                AccountSearch.Filter = "(SAMAccountName=" & EscapeLdapFilterValue(AccountUserName) & ")"
                 AccountSearch.PropertiesToLoad.Add("cn")
                 Dim AccountResult As SearchResult = AccountSearch.FindOne
-                If (AccountResult Is Nothing) Then
+                If AccountResult Is Nothing Then
                     ADAccountFound = False
                 Else
                     ADAccountFound = True
@@ -295,10 +295,10 @@ Public Class admin_privilegedaccounts_add
 
             Using objEntry As New System.DirectoryServices.DirectoryEntry("LDAP://" & FQDN, lcUserName, Password.Text, AuthenticationTypes.Secure)
                 Dim AccountSearch As New DirectorySearcher(objEntry)
-                AccountSearch.Filter = ("(userPrincipalName=" & (EscapeLdapFilterValue(lcUserName) & ")"))
+                AccountSearch.Filter = "(userPrincipalName=" & EscapeLdapFilterValue(lcUserName) & ")"
                 AccountSearch.PropertiesToLoad.Add("cn")
                 Dim AccountResult As SearchResult = AccountSearch.FindOne
-                If (AccountResult Is Nothing) Then
+                If AccountResult Is Nothing Then
                     ADAccountFound = False
                 Else
                     ADAccountFound = True

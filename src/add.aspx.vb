@@ -210,8 +210,7 @@ Public Class admin_privilegedaccounts_add
         Dim filters(0) As String
         filters(0) = ""
 
-        Dim dt As DataTable
-        dt = Passwordstate.SiteLocation.QuerySiteLocations(filters)
+        Dim dt As DataTable = Passwordstate.SiteLocation.QuerySiteLocations(filters)
 
         Dim i As Integer = 0
         For Each rowData In dt.Rows
@@ -249,8 +248,7 @@ Public Class admin_privilegedaccounts_add
             Dim AccountUserName = arrUserName(1)
 
             ' First we need to determine what the FQDN's of all our domains are
-            Dim dt As New DataTable
-            dt = Passwordstate.ActiveDirectory.QueryADDomainByNetBIOSName(ADDomainNetBIOS)
+            Dim dt As DataTable = Passwordstate.ActiveDirectory.QueryADDomainByNetBIOSName(ADDomainNetBIOS)
             For Each rowData As DataRow In dt.Rows
                 FQDN = rowData("FQDN").ToString
                 ADDomainLDAP = rowData("ADDomainLDAP").ToString
@@ -337,7 +335,7 @@ Public Class admin_privilegedaccounts_add
         PasswordsComboBox.Items.Clear()
 
         Dim rowData As DataRow
-        Dim dt As New DataTable
+        Dim dt As DataTable
 
         PasswordsComboBox.Items.Clear()
 

@@ -337,8 +337,6 @@ Public Class admin_privilegedaccounts_add
         Dim rowData As DataRow
         Dim dt As DataTable
 
-        PasswordsComboBox.Items.Clear()
-
         ' Lists reset-enabled passwords that match the current user name. This runs again on every
         ' user name change, which resets the choice to "Not Required".
         dt = Passwordstate.Password.QueryResetEnabledPasswords(UserName.Text)

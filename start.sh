@@ -13,7 +13,16 @@ dotnet build stubs/ActiveDirectory/ActiveDirectory.vbproj -o "$run/ad"
 export SITE_DATABASE=$root/src/App_Data/app.db
 
 mono "$run/ad/ActiveDirectory.exe" stubs/ActiveDirectory/accounts.txt &
-PATH="$root/stubs:$PATH" MONO_IOMAP=all fastcgi-mono-server4 /applications=/:"$root/src" /socket=tcp:127.0.0.1:9000 &
+# The server runs from a copy whose config keeps an unhandled exception in a background thread from ending
+# the site: Mono's LDAP client (the check button) can throw one in its reader thread as its connection closes.
+cp /usr/lib/mono/4.5/fastcgi-mono-server4.exe "$run/"
+cat > "$run/fastcgi-mono-server4.exe.config" <<CONF
+<configuration>
+  <dllmap dll="fpm_helper" target="libfpm_helper.so"/>
+  <runtime><legacyUnhandledExceptionPolicy enabled="1"/></runtime>
+</configuration>
+CONF
+PATH="$root/stubs:$PATH" MONO_IOMAP=all mono "$run/fastcgi-mono-server4.exe" /applications=/:"$root/src" /socket=tcp:127.0.0.1:9000 &
 cat > "$run/nginx.conf" <<CONF
 daemon off;
 pid $run/nginx.pid;

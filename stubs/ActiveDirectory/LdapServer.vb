@@ -2,7 +2,8 @@
 ' another) holding the accounts of a text file, one a line: DOMAIN\user userPrincipalName password.
 ' It takes a simple bind named DOMAIN\user or by the UPN (any case) with that account's password, refusing
 ' others with invalidCredentials, and answers a search whose filter is an equality on sAMAccountName or
-' userPrincipalName with the matching entry and its cn. Unbind ends the connection.
+' userPrincipalName with the matching entry and its cn. The connection lasts until the client closes it, also
+' after an unbind: Mono's LDAP client closes it at once, and a close from here races its reader thread.
 Module LdapServer
 
     Private Class Account
@@ -59,8 +60,6 @@ Module LdapServer
                                 Next
                             End If
                             Send(stream, messageID, Result(&H65, 0))
-                        Case &H42 ' UnbindRequest
-                            Exit Do
                     End Select
                 Loop
             Catch ex As EndOfStreamException
